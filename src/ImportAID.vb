@@ -86,6 +86,7 @@ Public Class ImportAID2
     Private Shared idMagWeb As Integer = 259
     Public Shared Function Process(ByRef errorString As String, ByRef result As String) As Boolean
         Dim lineNumber As Integer = 0
+        newFidels = 0
         Dim line As String
         Dim splitLine As String()
 
@@ -125,6 +126,7 @@ Public Class ImportAID2
                                 result &= $"Import- Ajout: {splitLine(0)}" & vbNewLine
                                 ' The creation date is passed as text in "yyyy-MM-dd" form.
                                 ctxSplio.AddFidel(-1, idMagWeb, 0, "", "", "", "", splitLine(0), "", "", "", "", 0, 0, Now.ToString("yyyy-MM-dd"), "Import depuis Splio", splitLine(2), 0, 0, 0, splitLine(0), 0, newId)
+                                newFidels += 1
                             End If
                         End If
 
@@ -158,6 +160,7 @@ Public Class ImportAID
     Private Shared idMagWeb As Integer = 259
     Public Shared Function Process(ByRef errorString As String, ByRef result As String) As Boolean
         Dim lineNumber As Integer = 0
+        newFidels = 0
         Dim line As String
         Dim splitLine As String()
         Dim nbMaj = 0
@@ -197,6 +200,7 @@ Public Class ImportAID
                         If String.IsNullOrEmpty(splitLine(1)) Then
                             'Add new card
                             ctxSplio.AddFidel(idFidel, idMagWeb, 0, "", "", "", "", splitLine(0), "", "", "", "", 0, 0, Now.ToShortDateString, "", splitLine(2), 0, 0, 0, splitLine(0), 0, newId)
+                            newFidels += 1
                         Else
                             ' A non-numeric value throws here. The row is reported and the loop
                             ' moves on.
@@ -205,6 +209,7 @@ Public Class ImportAID
                             If fidel Is Nothing Then
                                 result &= $"Information - Ligne {lineNumber} : client syvoza {idSyvoza} inexistant. Créé !" & vbNewLine
                                 ctxSplio.AddFidel(idFidel, idMagWeb, 0, "", "", "", "", splitLine(0), "", "", "", "", 0, 0, Now.ToShortDateString, "", splitLine(2), 0, 0, 0, splitLine(0), 0, newId)
+                                newFidels += 1
                                 Continue While
                             End If
 

@@ -325,6 +325,63 @@ Public Class SplioGenerate
         End Try
     End Function
 
+    Private Shared Function Products(fileName As String, ByRef result As String) As Boolean
+
+        Try
+            Using db As New dcSplioDataContext(gCxString)
+                ' One row per article, with its model's name, brand, description and price and the
+                ' names of the model's category and sub-category.
+                Dim articles = From a In db.Article
+                               Join m In db.Model On a.idMod Equals m.id
+                               Join c In db.Categorie On m.idCat Equals c.id
+                               Join s In db.SousCategorie On m.idSousCat Equals s.id
+                               Select a.id, a.codeB_EAN, m.nom, m.marque, m.description, m.pVente, categorie = c.nom, sousCategorie = s.nom
+                Using stream As New StreamWriter(fileName, False, Encoding.UTF8)
+                    stream.WriteLine(gConfig.headers.First(Function(x) x.OutputType = OutputFileType.Products).FileHeader)
+                    For Each a In articles
+                        stream.WriteLine(String.Format("{0};""{1}"";""{2}"";""{3}"";{4};""{5}"";{6};""{7}""", a.codeB_EAN, a.nom, a.marque, a.description, a.pVente, a.categorie, a.id, a.sousCategorie))
+                    Next
+                End Using
+                result = String.Format("{0} lignes{1}", articles.Count, vbCrLf)
+            End Using
+            Return True
+        Catch ex As Exception
+            result = ex.Message & vbCrLf
+            Return False
+        End Try
+    End Function
+
+    Private Shared Function OrderItems(fileName As String, days As Integer, ByRef result As String) As Boolean
+
+        result = ""
+        Try
+            Using db As New dcSplioDataContext(gCxString)
+                db.CommandTimeout = 600
+                ' The lines of the tickets that Orders exports: closed tills in the window, bit 2 of
+                ' optionTicket clear and a card.
+                Dim lignes = From l In db.TicketLigne
+                             Where l.Ticket.Caisse.date >= Now.Date.AddDays(-days) And l.Ticket.Caisse.closed = True And (l.Ticket.optionTicket And 2) = 0 And l.Ticket.idFidel <> 0
+                             Select l.id, l.idTicket, l.Article.codeB_EAN, l.qte, l.remise, l.TVA, l.pVente, l.Ticket.Caisse.idMag
+
+                Using stream As New StreamWriter(fileName, False, Encoding.UTF8)
+                    stream.WriteLine(gConfig.headers.First(Function(x) x.OutputType = OutputFileType.OrderItems).FileHeader)
+                    For Each l In lignes
+                        ' pVente is the line's amount with taxes, as Orders reads it: the line's tax is
+                        ' worked out as there, and the unit price is pVente over the quantity.
+                        Dim montantHT As Decimal = Decimal.Divide(Decimal.Divide(l.pVente * l.TVA, 100), 1 + l.TVA / 100)
+                        Dim prixU As Decimal = If(l.qte = 0, l.pVente, Decimal.Divide(l.pVente, l.qte))
+                        stream.WriteLine(String.Format("{0};{1};{2:N2};{3};{4};{5:N2};{6};EUR;""{7}"";{8}", l.idTicket, l.codeB_EAN, prixU, l.qte, If(l.remise, Decimal.Zero), montantHT, l.pVente, If(l.idMag = gConfig.idMagWeb, "EC", "BO"), l.id))
+                    Next
+                End Using
+                result &= String.Format("{0} lignes{1}", lignes.Count, vbCrLf)
+            End Using
+            Return True
+        Catch ex As Exception
+            result &= ex.Message & vbCrLf
+            Return False
+        End Try
+    End Function
+
     Private Shared Function GetFileName(scope As String) As String
         ' Gives valtavia_<scope>_syvoza_<yyyyMMdd>.csv. A second run on the same day overwrites
         ' the file.

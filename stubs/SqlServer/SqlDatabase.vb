@@ -23,7 +23,7 @@ Public Class SqlDatabase
     Private lastIdentity As Object = DBNull.Value
 
     Shared Sub New()
-        For Each t In {GetType(GetDateFunction), GetType(LenFunction), GetType(ConvertFunction), GetType(DateAddFunction), GetType(DatePartFunction)}
+        For Each t In {GetType(GetDateFunction), GetType(LenFunction), GetType(ConvertFunction), GetType(DateAddFunction)}
             SqliteFunction.RegisterFunction(t)
         Next
     End Sub
@@ -32,12 +32,13 @@ Public Class SqlDatabase
     Public Sub New(Optional dbFile As String = Nothing)
         cx = New SqliteConnection("Data Source=:memory:")
         cx.Open()
-        Raw("ATTACH DATABASE '" & If(dbFile, ":memory:").Replace("'", "''") & "' AS dbo")
+        Raw("ATTACH DATABASE @file AS dbo", If(dbFile, ":memory:"))
     End Sub
 
-    Private Function Raw(sql As String) As Object
+    Private Function Raw(sql As String, Optional file As String = Nothing) As Object
         Using cmd = cx.CreateCommand()
             cmd.CommandText = sql
+            If file IsNot Nothing Then cmd.Parameters.Add(New SqliteParameter("@file", file))
             Return cmd.ExecuteScalar()
         End Using
     End Function
@@ -68,7 +69,7 @@ Public Class SqlDatabase
 
     Private Sub CreateTable(stmt As String)
         Dim table = Regex.Match(stmt, "TABLE\s+(?:\[?\w+\]?\.)?\[?(\w+)\]?", Opts).Groups(1).Value
-        Dim id = Regex.Match(stmt, "\[?(\w+)\]?\s+\w+\s+IDENTITY(\s*\([\d\s,]+\))?(\s+NOT\s+NULL)?", Opts)
+        Dim id = Regex.Match(stmt, "\[?(\w+)\]?\s+\w+\s+IDENTITY", Opts)
         stmt = Regex.Replace(stmt, "^CREATE\s+TABLE", "CREATE TABLE IF NOT EXISTS", Opts)
         If id.Success Then
             Dim col = id.Groups(1).Value
@@ -86,8 +87,7 @@ Public Class SqlDatabase
     Public Function ExecuteBatch(sql As String, params As Dictionary(Of String, Object)) As List(Of StatementResult)
         SyncLock Me
             lastIdentity = DBNull.Value
-            Return SplitTop(sql, ";"c, True).Where(Function(s) Not Regex.IsMatch(s, "^SET\s+\w+\s+(ON|OFF)$", Opts)).
-                Select(Function(s) If(Regex.IsMatch(s, "^EXEC", Opts), Exec(s, params), ExecuteStatement(s, params))).ToList
+            Return SplitTop(sql, ";"c, True).Select(Function(s) If(Regex.IsMatch(s, "^EXEC", Opts), Exec(s, params), ExecuteStatement(s, params))).ToList
         End SyncLock
     End Function
 
@@ -185,8 +185,8 @@ Public Class SqlDatabase
         Return result
     End Function
 
-    ''' <summary>T-SQL to SQLite: inlined scalar functions, SCOPE_IDENTITY, STRING_AGG, the date part and
-    ''' type names of DATEADD, DATEPART and CONVERT quoted, TOP turned into LIMIT.</summary>
+    ''' <summary>T-SQL to SQLite: inlined scalar functions, SCOPE_IDENTITY, STRING_AGG, the date part of
+    ''' DATEADD and the type of CONVERT quoted, TOP turned into LIMIT.</summary>
     Private Function Translate(sql As String, hints As Dictionary(Of String, String)) As String
         Dim s = sql
         For Each f In functions
@@ -204,7 +204,7 @@ Public Class SqlDatabase
         Next
         s = Regex.Replace(s, "\bSCOPE_IDENTITY\s*\(\s*\)", If(lastIdentity Is DBNull.Value, "NULL", CStr(lastIdentity)), Opts)
         s = Regex.Replace(s, "\bSTRING_AGG\s*\(", "group_concat(", Opts)
-        s = Regex.Replace(s, "\b(DATEADD|DATEPART)\s*\(\s*(\w+)\s*,", "$1('$2',", Opts)
+        s = Regex.Replace(s, "\bDATEADD\s*\(\s*(\w+)\s*,", "DATEADD('$1',", Opts)
         Const convert = "\bCONVERT\s*\(\s*(\w+(?:\s*\([\d\s,]+\))?)\s*,"
         Dim c = Regex.Match(s, convert, Opts)
         While c.Success

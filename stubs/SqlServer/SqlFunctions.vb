@@ -45,20 +45,6 @@ Public Module SqlValues
             Case Else : Return d.AddMilliseconds(n)
         End Select
     End Function
-
-    Public Function SqlDatePart(part As String, d As Date) As Long
-        Select Case part.ToLowerInvariant
-            Case "year", "yy", "yyyy" : Return d.Year
-            Case "month", "mm", "m" : Return d.Month
-            Case "day", "dd", "d" : Return d.Day
-            Case "dayofyear", "dy", "y" : Return d.DayOfYear
-            Case "weekday", "dw" : Return d.DayOfWeek + 1
-            Case "hour", "hh" : Return d.Hour
-            Case "minute", "mi", "n" : Return d.Minute
-            Case "second", "ss", "s" : Return d.Second
-            Case Else : Return d.Millisecond
-        End Select
-    End Function
 End Module
 
 <SqliteFunction(Name:="GETDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
@@ -93,14 +79,5 @@ Public Class DateAddFunction
     Public Overrides Function Invoke(args() As Object) As Object
         If args(2) Is DBNull.Value Then Return args(2)
         Return FormatDate(SqlDateAdd(args(0), CLng(args(1)), ToDate(args(2))))
-    End Function
-End Class
-
-<SqliteFunction(Name:="DATEPART", Arguments:=2, FuncType:=FunctionType.Scalar)>
-Public Class DatePartFunction
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(args() As Object) As Object
-        If args(1) Is DBNull.Value Then Return args(1)
-        Return SqlDatePart(args(0), ToDate(args(1)))
     End Function
 End Class

@@ -82,6 +82,8 @@ Public Class TdsServer
                     Send(stream, CType(w.BaseStream, MemoryStream).ToArray())
                 Loop
             Catch ex As IOException
+            Catch ex As Exception
+                Console.Error.WriteLine(ex) ' the connection is dropped
             End Try
         End Using
         If inTransaction Then Database.Transaction("ROLLBACK")
@@ -234,7 +236,7 @@ Public Class TdsServer
         message = Left(message, 4000)
         Dim server = BVarChar("localhost")
         w.Write(CByte(&HAA))
-        w.Write(CShort(message.Length * 2 + server.Length + 15))
+        w.Write(CShort(message.Length * 2 + server.Length + 13))
         w.Write(50000)
         w.Write(New Byte() {1, 16})
         w.Write(CShort(message.Length))

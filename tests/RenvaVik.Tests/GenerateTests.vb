@@ -11,6 +11,7 @@ Public Class GenerateTests
                 VALUES ('C0001', 1, 2, 'Dupont', 'Anne', 'anne@example.com', '0612345678', 314, 1985, 1, '2027-03-01 00:00:00', '2020-01-01 09:00:00');
             INSERT INTO CarteFidel (numInterne, idMag, email, mobile, isMailOptOut, dateModif, dateModifOptOutMail)
                 VALUES ('C0002', 259, '', '0611111111', 1, GETDATE(), NULL), ('C0003', 1, 'old@example.com', '', 0, '2020-01-01 00:00:00', '2026-12-05 00:00:00');
+            INSERT INTO CarteFidel (numInterne, idMag, email, pays) VALUES ('C0004', 908, 'piet@example.com', 'nl');
             INSERT INTO CarteFidelEnfant (idFidel, genre, prenom, dateNaissance, lienParente) VALUES (1, 1, 'Leo', '2020-05-04', 1), (1, 2, 'Mia', 'pas une date', 2);
             INSERT INTO Vendeur (id, nom, prenom) VALUES (1, 'Durand', 'Paul');
             INSERT INTO Caisse (id, idMag, date, closed) VALUES (1, 1, DATEADD(day, -1, GETDATE()), 1), (2, 259, DATEADD(day, -3, GETDATE()), 0), (3, 259, GETDATE(), 0);
@@ -31,8 +32,8 @@ Public Class GenerateTests
     <Fact>
     Public Sub StartOneShotGenerationMapsEveryCard()
         Assert.True(SplioGenerate.StartOneShotGeneration(result))
-        Assert.Equal({"idUniqueContact;ID Syvoza", "C0001;1", "C0002;2", "C0003;3"}, File.ReadAllLines(Path.Combine(Path.GetTempPath(), "SplioData", $"valtavia_test_syvoza_{day}.csv")))
-        Assert.Contains("3 lignes", result)
+        Assert.Equal({"idUniqueContact;ID Syvoza", "C0001;1", "C0002;2", "C0003;3", "C0004;4"}, File.ReadAllLines(Path.Combine(Path.GetTempPath(), "SplioData", $"valtavia_test_syvoza_{day}.csv")))
+        Assert.Contains("4 lignes", result)
     End Sub
 
     <Fact>
@@ -40,11 +41,13 @@ Public Class GenerateTests
         Assert.True(SplioGenerate.StartGeneration(result))
         Dim contacts = Uploaded("contacts")
         Assert.Equal(DefaultHeaders(0).FileHeader, contacts(0))
-        Assert.Equal(3, contacts.Length)
+        Assert.Equal(4, contacts.Length)
         Assert.StartsWith("anne@example.com;1;0612345678;""Anne"";""Dupont"";2020-01-01 09:00:00 UTC;""FR"";""-2,-3,+0,+1"";Mme;1985-03-14 00:00:00 UTC;""BO"";", contacts(1))
         Assert.EndsWith(";2027-03-01 00:00:00 UTC;Garçon;Leo;2020-05-04 00:00:00 UTC;Mère;Fille;Mia;0001-01-01 00:00:00 UTC;Père;;;;;;;;;;;;", contacts(1))
         Assert.StartsWith(";2;0611111111;"""";"""";", contacts(2))
         Assert.Contains(";""-2,-3,-0,+1"";;;""EC"";"""";"""";"""";"""";"""";0;1;0;0;259;", contacts(2))
+        Assert.StartsWith("piet@example.com;4;;"""";"""";", contacts(3))
+        Assert.Contains(";""NL"";""-2,-3,+0,+1"";;;""BO"";"""";"""";"""";"""";""nl"";0;1;0;1;908;", contacts(3))
         Assert.Equal({DefaultHeaders(1).FileHeader, "1;Lyon;0;;;;;fr;1", "259;Web;1;;;;;FR;0"}, Uploaded("stores"))
         Assert.Equal({DefaultHeaders(2).FileHeader, "3000000000011;""Body coton"";""Marque"";""Body en coton"";60.00;""Vêtements"";1;""Bodies""", "3000000000028;""Body coton"";""Marque"";""Body en coton"";60.00;""Vêtements"";2;""Bodies"""}, Uploaded("products"))
         ' Ticket 3 has bit 2 of optionTicket, ticket 4 no card, ticket 5 a till still open; the open web
@@ -76,7 +79,7 @@ Public Class GenerateTests
         Assert.Contains("OPTOUT FAILED: 2", result)
         Assert.Contains("NOT UPDATED: 1", result)
         Assert.Contains("99 OptOut failed - idFidel not found", result)
-        Assert.Equal("1 1 2026-12-01 00:00:00 2026-12-01 00:00:00|3 0 2026-12-05 00:00:00 2020-01-01 00:00:00", Sql("SELECT id || ' ' || isMailOptOut || ' ' || dateModifOptOutMail || ' ' || dateModif FROM CarteFidel WHERE id <> 2"))
+        Assert.Equal("1 1 2026-12-01 00:00:00 2026-12-01 00:00:00|3 0 2026-12-05 00:00:00 2020-01-01 00:00:00", Sql("SELECT id || ' ' || isMailOptOut || ' ' || dateModifOptOutMail || ' ' || dateModif FROM CarteFidel WHERE id IN (1, 3)"))
         Assert.Equal({False, True}, {File.Exists(Home & "/optout/blacklist_valtavia_1.csv"), File.Exists(Home & "/optout/traite/blacklist_valtavia_1.csv")})
     End Sub
 End Class

@@ -51,7 +51,6 @@ Public Class TdsServer
     End Sub
 
     Private Sub Serve(client As TcpClient)
-        Dim inTransaction = False
         Using client
             Try
                 Dim stream = client.GetStream()
@@ -76,7 +75,7 @@ Public Class TdsServer
                             Done(w, &HFD, 0, 0)
                         Case 1 : Batch(w, msg)
                         Case 3 : Rpc(w, msg)
-                        Case 14 : TransactionRequest(w, msg, inTransaction)
+                        Case 14 : TransactionRequest(w, msg)
                         Case 6 : Done(w, &HFD, &H20, 0)
                     End Select
                     Send(stream, CType(w.BaseStream, MemoryStream).ToArray())
@@ -86,7 +85,6 @@ Public Class TdsServer
                 Console.Error.WriteLine(ex) ' the connection is dropped
             End Try
         End Using
-        If inTransaction Then Database.Transaction("ROLLBACK")
     End Sub
 
     Private Shared Function ReadMessage(s As Stream, ByRef type As Byte) As Byte()
@@ -124,16 +122,21 @@ Public Class TdsServer
         Loop Until offset = data.Length
     End Sub
 
-    Private Sub Batch(w As BinaryWriter, msg As Byte())
-        Dim skip = BitConverter.ToInt32(msg, 0)
+    ''' <summary>Runs a request; an error goes back as an ERROR token. A closing DONE (DONEPROC) follows.</summary>
+    Private Shared Sub Answer(w As BinaryWriter, doneToken As Byte, request As Action)
         Dim status = 0
         Try
-            WriteResults(w, Database.ExecuteBatch(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), Nothing), &HFD)
+            request()
         Catch ex As Exception
             WriteError(w, ex.Message)
             status = 2
         End Try
-        Done(w, &HFD, status, 0)
+        Done(w, doneToken, status, 0)
+    End Sub
+
+    Private Sub Batch(w As BinaryWriter, msg As Byte())
+        Dim skip = BitConverter.ToInt32(msg, 0)
+        Answer(w, &HFD, Sub() WriteResults(w, Database.ExecuteBatch(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), Nothing), &HFD))
     End Sub
 
     ''' <summary>sp_executesql (proc id 10: @stmt, @params, then the statement's parameters) or a stored
@@ -150,53 +153,42 @@ Public Class TdsServer
         Dim isSql = name = "#10" OrElse name.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase)
         Dim args = If(isSql, params.Skip(2).ToList, params)
         Dim vars = args.ToDictionary(Function(p) p.Name, Function(p) p.Value, StringComparer.OrdinalIgnoreCase)
-        Dim status = 0
-        Try
-            If isSql Then WriteResults(w, Database.ExecuteBatch(params(0).Value, vars), &HFF) Else Database.CallProcedure(name, vars)
-            w.Write(CByte(&H79))
-            w.Write(0)
-            For i = 0 To args.Count - 1
-                If args(i).Output Then
-                    w.Write(CByte(&HAC))
-                    w.Write(CShort(i + params.Count - args.Count))
-                    w.Write(BVarChar(args(i).Name))
-                    w.Write(CByte(1))
-                    w.Write(0)
-                    w.Write(CShort(1))
-                    args(i).Type.WriteInfo(w)
-                    args(i).Type.WriteValue(w, vars(args(i).Name))
-                End If
-            Next
-        Catch ex As Exception
-            WriteError(w, ex.Message)
-            status = 2
-        End Try
-        Done(w, &HFE, status, 0)
+        Answer(w, &HFE, Sub()
+                            If isSql Then WriteResults(w, Database.ExecuteBatch(params(0).Value, vars), &HFF) Else Database.CallProcedure(name, vars)
+                            w.Write(CByte(&H79))
+                            w.Write(0)
+                            For i = 0 To args.Count - 1
+                                If args(i).Output Then
+                                    w.Write(CByte(&HAC))
+                                    w.Write(CShort(i + params.Count - args.Count))
+                                    w.Write(BVarChar(args(i).Name))
+                                    w.Write(CByte(1))
+                                    w.Write(0)
+                                    w.Write(CShort(1))
+                                    args(i).Type.WriteInfo(w)
+                                    args(i).Type.WriteValue(w, vars(args(i).Name))
+                                End If
+                            Next
+                        End Sub)
     End Sub
 
     ''' <summary>Begin (5), commit (7) and rollback (8) requests, answered with their ENVCHANGE.</summary>
-    Private Sub TransactionRequest(w As BinaryWriter, msg As Byte(), ByRef inTransaction As Boolean)
+    Private Sub TransactionRequest(w As BinaryWriter, msg As Byte())
         Dim request = BitConverter.ToUInt16(msg, BitConverter.ToInt32(msg, 0))
         Dim descriptor = BVarByte(BitConverter.GetBytes(1L))
-        Dim status = 0
-        Try
-            Select Case request
-                Case 5
-                    Database.Transaction("BEGIN")
-                    EnvChange(w, 8, descriptor, BVarByte({}))
-                Case 7
-                    Database.Transaction("COMMIT")
-                    EnvChange(w, 9, BVarByte({}), descriptor)
-                Case 8
-                    Database.Transaction("ROLLBACK")
-                    EnvChange(w, 10, BVarByte({}), descriptor)
-            End Select
-            inTransaction = request = 5
-        Catch ex As Exception
-            WriteError(w, ex.Message)
-            status = 2
-        End Try
-        Done(w, &HFD, status, 0)
+        Answer(w, &HFD, Sub()
+                            Select Case request
+                                Case 5
+                                    Database.Transaction("BEGIN")
+                                    EnvChange(w, 8, descriptor, BVarByte({}))
+                                Case 7
+                                    Database.Transaction("COMMIT")
+                                    EnvChange(w, 9, BVarByte({}), descriptor)
+                                Case 8
+                                    Database.Transaction("ROLLBACK")
+                                    EnvChange(w, 10, BVarByte({}), descriptor)
+                            End Select
+                        End Sub)
     End Sub
 
     ''' <summary>Each statement's columns and rows, or the number of rows it changed.</summary>

@@ -357,7 +357,7 @@ Friend Class TdsType
             Dim v = values.FirstOrDefault(Function(x) x IsNot DBNull.Value)
             If TypeOf v Is String Then t = "NVARCHAR"
             If TypeOf v Is Double Then t = "FLOAT"
-            If TypeOf v Is Long AndAlso values.Any(Function(x) TypeOf x Is Long AndAlso CLng(x) <> CInt(Math.Max(Math.Min(CLng(x), Integer.MaxValue), Integer.MinValue))) Then t = "BIGINT"
+            If values.Any(Function(x) TypeOf x Is Long AndAlso (x > Integer.MaxValue OrElse x < Integer.MinValue)) Then t = "BIGINT"
         End If
         Dim scale = Text.RegularExpressions.Regex.Match(t, ",\s*(\d+)")
         If t.Contains("BIGINT") Then Return New TdsType With {.Code = &H26, .Size = 8}

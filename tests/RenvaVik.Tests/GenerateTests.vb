@@ -1,10 +1,11 @@
 ' SplioGenerate against the stand-in and the sshd.
+<Collection("sftp")>
 Public Class GenerateTests
     Private result As String = ""
     Private ReadOnly day As String = Now.ToString("yyyyMMdd")
 
-    Public Sub New()
-        StartSftp()
+    Public Sub New(sshd As Sshd)
+        StartSftp(sshd)
         StartDatabase("INSERT INTO FournMag (id, type, raison_sociale, pays) VALUES (1, 2, 'Lyon', 'fr'), (259, 2, 'Web', 'FR'), (5, 1, 'Fournisseur', 'FR');
             INSERT INTO Poste (id, idMag, isClosed) VALUES (1, 1, 0), (2, 259, 1);
             INSERT INTO CarteFidel (numInterne, idMag, intitule, nom, prenom, email, mobile, moisNaiss, anneeNaiss, enceinte, dateAccouchement, dateCreation)

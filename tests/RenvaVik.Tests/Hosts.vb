@@ -1,5 +1,5 @@
-' Starts what the jobs reach: the SQL Server stand-in, fresh for each test, and one sshd for the run,
-' logged in to as the local user splio (setup.sh creates it).
+' Starts what the jobs reach: the SQL Server stand-in, fresh for each test, and an sshd for the tests that
+' reach the SFTP server, logged in to as the local user splio (setup.sh creates it).
 Imports System.Net
 Imports System.Net.Sockets
 
@@ -8,8 +8,6 @@ Imports System.Net.Sockets
 Public Module Hosts
     Public Const Home = "/home/splio"
     Private db As TdsServer
-    Private sshd As Process
-    Private sshPort As Integer
 
     ''' <summary>A fresh database with the schema and the seed, and gCxString pointing at it.</summary>
     Public Sub StartDatabase(seed As String)
@@ -24,32 +22,13 @@ Public Module Hosts
         Return String.Join("|", db.Database.ExecuteBatch(statement, Nothing).Last.Rows.Select(Function(r) Convert.ToString(r(0), CultureInfo.InvariantCulture)))
     End Function
 
-    ''' <summary>Starts the sshd once, empties the user's folders, empties the local SplioData folder and
-    ''' points gConfig at the sshd.</summary>
-    Public Sub StartSftp()
-        If sshd Is Nothing Then
-            Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "sshd-" & Guid.NewGuid.ToString("N"))).FullName
-            Run("ssh-keygen", $"-q -t ed25519 -N """" -f {dir}/key")
-            Dim free As New TcpListener(IPAddress.Loopback, 0)
-            free.Start()
-            sshPort = CType(free.LocalEndpoint, IPEndPoint).Port
-            free.Stop()
-            sshd = Process.Start("/usr/sbin/sshd", $"-D -f /dev/null -h {dir}/key -p {sshPort} -o ListenAddress=127.0.0.1 -o ""Subsystem=sftp internal-sftp"" -o PidFile=none -o UsePAM=no")
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() sshd.Kill()
-            For i = 1 To 100
-                Try
-                    Using c As New TcpClient("127.0.0.1", sshPort)
-                    End Using
-                    Exit For
-                Catch ex As SocketException
-                    Threading.Thread.Sleep(100)
-                End Try
-            Next
-        End If
+    ''' <summary>Empties the user's folders on the sshd and the local SplioData folder, and points
+    ''' gConfig at the sshd.</summary>
+    Public Sub StartSftp(sshd As Sshd)
         Run("bash", $"-c ""cd {Home} && rm -rf upload optout download && mkdir -p upload/archives optout/traite download/archives download/logs && chown -R splio: .""")
         Dim work = Path.Combine(Path.GetTempPath(), "SplioData")
         If Directory.Exists(work) Then Directory.Delete(work, True)
-        gConfig = New cConfig With {.SplioFTPServer = "localhost", .SplioFTPPort = sshPort, .SplioFTPUser = "splio", .SplioFTPPassword = "splio",
+        gConfig = New cConfig With {.SplioFTPServer = "localhost", .SplioFTPPort = sshd.Port, .SplioFTPUser = "splio", .SplioFTPPassword = "splio",
             .SplioFTPUploadDirectory = "upload", .SplioFTPOptOutDir = "optout", .SplioFTPDownloadDirectory = "download", .DaysToGenerate = 7, .FTPDoTransfer = True}
     End Sub
 
@@ -66,9 +45,47 @@ Public Module Hosts
         Return f
     End Function
 
-    Private Sub Run(program As String, args As String)
+    Friend Sub Run(program As String, args As String)
         Using p = Process.Start(New ProcessStartInfo(program, args) With {.UseShellExecute = False})
             p.WaitForExit()
         End Using
     End Sub
 End Module
+
+''' <summary>One sshd on a free port of 127.0.0.1 for the tests that reach the SFTP server, stopped
+''' when they are done.</summary>
+Public Class Sshd
+    Implements IDisposable
+    Public ReadOnly Port As Integer
+    Private ReadOnly process As Process
+    Private ReadOnly dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "sshd-" & Guid.NewGuid.ToString("N"))).FullName
+
+    Public Sub New()
+        Run("ssh-keygen", $"-q -t ed25519 -N """" -f {dir}/key")
+        Dim free As New TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        Port = CType(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        process = Process.Start("/usr/sbin/sshd", $"-D -f /dev/null -h {dir}/key -p {Port} -o ListenAddress=127.0.0.1 -o ""Subsystem=sftp internal-sftp"" -o PidFile=none -o UsePAM=no")
+        For i = 1 To 100
+            Try
+                Using c As New TcpClient("127.0.0.1", Port)
+                End Using
+                Exit For
+            Catch ex As SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        process.Kill()
+        process.WaitForExit()
+        Directory.Delete(dir, True)
+    End Sub
+End Class
+
+<CollectionDefinition("sftp")>
+Public Class SftpCollection
+    Implements ICollectionFixture(Of Sshd)
+End Class

@@ -1,10 +1,11 @@
 ' SplioImport against the stand-in and the sshd: merges, enrichment and the log upload.
+<Collection("sftp")>
 Public Class ImportTests
     Private ReadOnly log As New List(Of String), status As New List(Of String)
     Private ReadOnly import As New SplioImport(AddressOf log.Add) With {.statusDisplay = AddressOf status.Add}
 
-    Public Sub New()
-        StartSftp()
+    Public Sub New(sshd As Sshd)
+        StartSftp(sshd)
         StartDatabase("INSERT INTO CarteFidel (numInterne, nbrArticles, nbrPassages, totMontant, observations) VALUES (NULL, 3, 2, 50.5, 'obs1'), ('C0002', 1, 1, 10, 'obs2 Import depuis Splio'), ('X3', 0, 0, 0, NULL);
             INSERT INTO CarteFidelEnfant (idFidel, genre, prenom, dateNaissance, lienParente) VALUES (1, 2, 'Mia', '2019-01-01', 2), (2, 1, 'Zoe', '2021-01-01', 1);
             INSERT INTO CarteFidelDetail (idCarteFidel) VALUES (2);

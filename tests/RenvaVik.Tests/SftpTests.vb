@@ -1,9 +1,10 @@
 ' SplioFTP against the sshd.
+<Collection("sftp")>
 Public Class SftpTests
     Private result As String = ""
 
-    Public Sub New()
-        StartSftp()
+    Public Sub New(sshd As Sshd)
+        StartSftp(sshd)
     End Sub
 
     <Fact>

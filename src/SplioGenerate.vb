@@ -368,9 +368,9 @@ Public Class SplioGenerate
                     For Each l In lignes
                         ' pVente is the line's amount with taxes, as Orders reads it: the line's tax is
                         ' worked out as there, and the unit price is pVente over the quantity.
-                        Dim montantHT As Decimal = Decimal.Divide(Decimal.Divide(l.pVente * l.TVA, 100), 1 + l.TVA / 100)
+                        Dim montantTVA As Decimal = Decimal.Divide(Decimal.Divide(l.pVente * l.TVA, 100), 1 + l.TVA / 100)
                         Dim prixU As Decimal = If(l.qte = 0, l.pVente, Decimal.Divide(l.pVente, l.qte))
-                        stream.WriteLine(String.Format("{0};{1};{2:N2};{3};{4};{5:N2};{6};EUR;""{7}"";{8}", l.idTicket, l.codeB_EAN, prixU, l.qte, If(l.remise, Decimal.Zero), montantHT, l.pVente, If(l.idMag = gConfig.idMagWeb, "EC", "BO"), l.id))
+                        stream.WriteLine(String.Format("{0};{1};{2:N2};{3};{4};{5:N2};{6};EUR;""{7}"";{8}", l.idTicket, l.codeB_EAN, prixU, l.qte, If(l.remise, Decimal.Zero), montantTVA, l.pVente, If(l.idMag = gConfig.idMagWeb, "EC", "BO"), l.id))
                     Next
                 End Using
                 result &= String.Format("{0} lignes{1}", lignes.Count, vbCrLf)

@@ -14,6 +14,7 @@ End Class
 
 Public Class SqlDatabase
     Private Const Opts As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+    Private Shared ReadOnly LogStatements As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_LOG") = "1"
     Private ReadOnly cx As SqliteConnection
     Private ReadOnly procedures As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly functions As New Dictionary(Of String, Tuple(Of String(), String))(StringComparer.OrdinalIgnoreCase)
@@ -150,7 +151,7 @@ Public Class SqlDatabase
         Dim hints As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim text = Translate(sql, hints)
         Dim result As New StatementResult
-        If Environment.GetEnvironmentVariable("SQLSERVER_LOG") = "1" Then Console.WriteLine(text)
+        If LogStatements Then Console.WriteLine(text)
         Using cmd = cx.CreateCommand()
             cmd.CommandText = text
             For Each m As Match In Regex.Matches(Regex.Replace(text, "'[^']*'", ""), "@\w+")

@@ -246,7 +246,7 @@ Public Class TdsServer
         w.Write(oldValue)
     End Sub
 
-    Friend Shared Function BVarChar(s As String) As Byte()
+    Private Shared Function BVarChar(s As String) As Byte()
         Return New Byte() {CByte(s.Length)}.Concat(Encoding.Unicode.GetBytes(s)).ToArray
     End Function
 

@@ -142,7 +142,10 @@ Public Class SplioImport
                                 ' overwrites it with the date from the file.
                                 maitre.dateModif = Now()
 
-                                ' Reaffectation des tickets et detail carte fidel du doublon vers le maitre
+                                ' Reaffectation des tickets et detail carte fidel du doublon vers le maitre.
+                                ' The moves, the deletes and the totals are committed together, or not at all.
+                                cx.Connection.Open()
+                                cx.Transaction = cx.Connection.BeginTransaction()
                                 cx.ExecuteCommand("UPDATE dbo.CarteFidelDetail SET idCarteFidel = {0} WHERE idCarteFidel = {1}", idMaitre, idDoublon)
                                 cx.ExecuteCommand("UPDATE dbo.Ticket SET idFidel = {0} WHERE idFidel = {1}", idMaitre, idDoublon)
 
@@ -150,6 +153,7 @@ Public Class SplioImport
                                 cx.ExecuteCommand("DELETE FROM CarteFidelEnfant WHERE idFidel = {0}", idDoublon)
                                 cx.CarteFidel.DeleteOnSubmit(doublon)
                                 cx.SubmitChanges()
+                                cx.Transaction.Commit()
                             End If
                         End If
                     End Using

@@ -62,6 +62,17 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub AMergeWhoseDuplicateCannotBeDeletedChangesNothing()
+        Sql("PRAGMA foreign_keys = ON")
+        Sql("CREATE TABLE dbo.Avoir (idFidel INT NOT NULL REFERENCES CarteFidel (id)); INSERT INTO Avoir VALUES (2)")
+        PutFiles("1;2")
+        Assert.False(import.StartImport())
+        Assert.Equal("1 3 2 50.5|2 1 1 10", Sql("SELECT id || ' ' || nbrArticles || ' ' || nbrPassages || ' ' || totMontant FROM CarteFidel WHERE id < 3"))
+        Assert.Equal("2|2", Sql("SELECT idCarteFidel FROM CarteFidelDetail UNION ALL SELECT idFidel FROM Ticket"))
+        Assert.Equal("1 Mia|2 Zoe", Sql("SELECT idFidel || ' ' || prenom FROM CarteFidelEnfant ORDER BY idFidel"))
+    End Sub
+
+    <Fact>
     Public Sub EnrichmentLogsMissingCardsAndBadLinesAndRewritesOnlyExistingChildren()
         PutFiles("", Contact(77, "2020-01-01 09:00:00 UTC"), Contact(2, ""), Contact(1, "2020-01-01 09:00:00 UTC"), Contact(3, "2020-01-01 09:00:00 UTC"))
         Assert.False(import.StartImport())

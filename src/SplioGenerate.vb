@@ -145,9 +145,9 @@ Public Class SplioGenerate
                     Dim dateAcc As String = ""
                     For Each f In fiches
 
-                        ' A card with no country whose shop is not a type-2 shop throws here,
-                        ' which aborts the whole contacts file.
-                        Dim cntry As String = If(String.IsNullOrEmpty(f.pays), cntries(f.idMag), f.pays).Trim.ToUpper
+                        ' A card with no country whose shop is not a type-2 shop, or has no country
+                        ' either, gets "".
+                        Dim cntry As String = If(If(String.IsNullOrEmpty(f.pays), If(cntries.ContainsKey(f.idMag), cntries(f.idMag), ""), f.pays), "").Trim.ToUpper
                         ' Shops 908 and 909 get "NL"; all others get "FR".
                         Dim langue As String = If(tProd.Contains(f.idMag), "NL", "FR")
 
@@ -458,6 +458,8 @@ Public Class SplioGenerate
                     If SplioFTP.Upload(file, gConfig.SplioFTPOptOutDir & "/traite", result) Then
                         SplioFTP.Delete(fName, gConfig.SplioFTPOptOutDir, result)
                     End If
+                    ' The local copy goes, so the next run reads only what it downloads.
+                    IO.File.Delete(file)
                 Next
             End Using
             Return ok

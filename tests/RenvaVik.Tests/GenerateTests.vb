@@ -64,6 +64,13 @@ Public Class GenerateTests
     End Sub
 
     <Fact>
+    Public Sub ACardWithNoCountryIsExportedWhateverItsShop()
+        Sql("UPDATE CarteFidel SET pays = NULL WHERE id = 4; UPDATE FournMag SET pays = NULL WHERE id = 1")
+        Assert.True(SplioGenerate.StartGeneration(result))
+        Assert.Equal(4, Uploaded("contacts").Length)
+    End Sub
+
+    <Fact>
     Public Sub HeadersWhoseColumnCountsDifferGiveNoContactsFile()
         gConfig.headers = DefaultHeaders.Select(Function(h) If(h.OutputType = OutputFileType.Contacts, New HeaderConfig With {.OutputType = h.OutputType, .SyvozaFields = h.SyvozaFields, .FileHeader = "email;id"}, h)).ToList
         Assert.False(SplioGenerate.StartGeneration(result))
@@ -82,5 +89,8 @@ Public Class GenerateTests
         Assert.Contains("99 OptOut failed - idFidel not found", result)
         Assert.Equal("1 1 2026-12-01 00:00:00 2026-12-01 00:00:00|3 0 2026-12-05 00:00:00 2020-01-01 00:00:00", Sql("SELECT id || ' ' || isMailOptOut || ' ' || dateModifOptOutMail || ' ' || dateModif FROM CarteFidel WHERE id IN (1, 3)"))
         Assert.Equal({False, True}, {File.Exists(Home & "/optout/blacklist_valtavia_1.csv"), File.Exists(Home & "/optout/traite/blacklist_valtavia_1.csv")})
+        ' The next run reads only what it downloads.
+        Assert.True(SplioGenerate.StartGeneration(result))
+        Assert.DoesNotContain("Start integration", result)
     End Sub
 End Class

@@ -10,6 +10,7 @@ mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "$DB_PORT" src/Detail.sql ${S
 db=$!
 keys=$(mktemp -d)
 ssh-keygen -q -t ed25519 -N '' -f "$keys/key"
+echo "[localhost]:$SSH_PORT $(cat "$keys/key.pub")" >"$keys/known_hosts"
 /usr/sbin/sshd -D -f /dev/null -h "$keys/key" -p "$SSH_PORT" -o ListenAddress=127.0.0.1 \
   -o "Subsystem=sftp internal-sftp" -o PidFile=none -o UsePAM=no &
 ssh=$!
@@ -18,4 +19,4 @@ for port in "$DB_PORT" "$SSH_PORT"; do
   for i in $(seq 50); do (echo >"/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.2; done
 done
 RENVAVIK_DB="Data Source=localhost,$DB_PORT;Initial Catalog=Detail;User ID=renvavik;Password=renvavik;Encrypt=False" \
-  SPLIO_FTP_PORT=$SSH_PORT mono example/bin/Debug/net48/Example.exe "$@"
+  SPLIO_FTP_PORT=$SSH_PORT SPLIO_FTP_KNOWN_HOSTS="$keys/known_hosts" mono example/bin/Debug/net48/Example.exe "$@"

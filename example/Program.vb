@@ -12,6 +12,7 @@ Module Program
             .SplioFTPPort = CInt(Env("SPLIO_FTP_PORT", "2222")),
             .SplioFTPUser = Env("SPLIO_FTP_USER", "splio"),
             .SplioFTPPassword = Env("SPLIO_FTP_PASSWORD", "splio"),
+            .SplioFTPKnownHostsFile = Env("SPLIO_FTP_KNOWN_HOSTS", gConfig.SplioFTPKnownHostsFile),
             .SplioFTPUploadDirectory = Env("SPLIO_UPLOAD_DIR", "upload"),
             .SplioFTPOptOutDir = Env("SPLIO_OPTOUT_DIR", "optout"),
             .SplioFTPDownloadDirectory = Env("SPLIO_DOWNLOAD_DIR", "download"),

@@ -13,7 +13,8 @@ Public Class SplioFTP
                                                         .LicenseKey = "YOUR-LICENSE-KEY"}
 
             client.Protocol = FileTransferProtocol.SFTP
-            client.ServerValidation = SecureFTPServerValidationType.None
+            client.ServerValidation = SecureFTPServerValidationType.Automatic
+            client.KnownHostsFile = gConfig.SplioFTPKnownHostsFile
             client.ServerAddress = gConfig.SplioFTPServer
             client.ServerPort = gConfig.SplioFTPPort
             client.UserName = gConfig.SplioFTPUser
@@ -58,7 +59,8 @@ Public Class SplioFTP
                                                         .LicenseKey = "YOUR-LICENSE-KEY"}
 
             client.Protocol = FileTransferProtocol.SFTP
-            client.ServerValidation = SecureFTPServerValidationType.None
+            client.ServerValidation = SecureFTPServerValidationType.Automatic
+            client.KnownHostsFile = gConfig.SplioFTPKnownHostsFile
             client.ServerAddress = gConfig.SplioFTPServer
             client.ServerPort = gConfig.SplioFTPPort
             client.UserName = gConfig.SplioFTPUser
@@ -92,7 +94,8 @@ Public Class SplioFTP
                                                         .LicenseKey = "YOUR-LICENSE-KEY"}
 
             client.Protocol = FileTransferProtocol.SFTP
-            client.ServerValidation = SecureFTPServerValidationType.None
+            client.ServerValidation = SecureFTPServerValidationType.Automatic
+            client.KnownHostsFile = gConfig.SplioFTPKnownHostsFile
             client.ServerAddress = gConfig.SplioFTPServer
             client.ServerPort = gConfig.SplioFTPPort
             client.UserName = gConfig.SplioFTPUser
@@ -123,7 +126,8 @@ Public Class SplioFTP
                                                         .LicenseKey = "YOUR-LICENSE-KEY"}
 
             client.Protocol = FileTransferProtocol.SFTP
-            client.ServerValidation = SecureFTPServerValidationType.None
+            client.ServerValidation = SecureFTPServerValidationType.Automatic
+            client.KnownHostsFile = gConfig.SplioFTPKnownHostsFile
             client.ServerAddress = gConfig.SplioFTPServer
             client.ServerPort = gConfig.SplioFTPPort
             client.UserName = gConfig.SplioFTPUser

@@ -6,6 +6,8 @@ Public Class cConfig
     Public Property SplioFTPPort As Integer = 22
     Public Property SplioFTPUser As String
     Public Property SplioFTPPassword As String
+    ''' <summary>The OpenSSH known_hosts file that must hold the SFTP server's host key.</summary>
+    Public Property SplioFTPKnownHostsFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".ssh", "known_hosts")
     Public Property SplioFTPUploadDirectory As String
     Public Property SplioFTPOptOutDir As String
     Public Property SplioFTPDownloadDirectory As String

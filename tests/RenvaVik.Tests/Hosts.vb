@@ -28,7 +28,7 @@ Public Module Hosts
         Run("bash", $"-c ""cd {Home} && rm -rf upload optout download && mkdir -p upload/archives optout/traite download/archives download/logs && chown -R splio: .""")
         Dim work = Path.Combine(Path.GetTempPath(), "SplioData")
         If Directory.Exists(work) Then Directory.Delete(work, True)
-        gConfig = New cConfig With {.SplioFTPServer = "localhost", .SplioFTPPort = sshd.Port, .SplioFTPUser = "splio", .SplioFTPPassword = "splio",
+        gConfig = New cConfig With {.SplioFTPServer = "localhost", .SplioFTPPort = sshd.Port, .SplioFTPUser = "splio", .SplioFTPPassword = "splio", .SplioFTPKnownHostsFile = sshd.KnownHosts,
             .SplioFTPUploadDirectory = "upload", .SplioFTPOptOutDir = "optout", .SplioFTPDownloadDirectory = "download", .DaysToGenerate = 7, .FTPDoTransfer = True}
     End Sub
 
@@ -57,6 +57,8 @@ End Module
 Public Class Sshd
     Implements IDisposable
     Public ReadOnly Port As Integer
+    ''' <summary>A known_hosts file that gives this sshd's host key.</summary>
+    Public ReadOnly KnownHosts As String
     Private ReadOnly process As Process
     Private ReadOnly dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "sshd-" & Guid.NewGuid.ToString("N"))).FullName
 
@@ -66,6 +68,8 @@ Public Class Sshd
         free.Start()
         Port = CType(free.LocalEndpoint, IPEndPoint).Port
         free.Stop()
+        KnownHosts = Path.Combine(dir, "known_hosts")
+        File.WriteAllText(KnownHosts, $"[localhost]:{Port} " & File.ReadAllText(Path.Combine(dir, "key.pub")))
         process = Process.Start("/usr/sbin/sshd", $"-D -f /dev/null -h {dir}/key -p {Port} -o ListenAddress=127.0.0.1 -o ""Subsystem=sftp internal-sftp"" -o PidFile=none -o UsePAM=no")
         For i = 1 To 100
             Try

@@ -45,4 +45,11 @@ Public Class SftpTests
         Assert.Contains("Erreur : Renci.SshNet.Common.SshAuthenticationException: Permission denied", result)
         Assert.False(File.Exists(Home & "/upload/a.csv"))
     End Sub
+
+    <Fact>
+    Public Sub AServerWhoseKeyIsNotKnownIsRefused()
+        gConfig.SplioFTPKnownHostsFile = LocalFile("known_hosts", "")
+        Assert.False(SplioFTP.Upload(LocalFile("a.csv", "x"), "upload", result))
+        Assert.False(File.Exists(Home & "/upload/a.csv"))
+    End Sub
 End Class

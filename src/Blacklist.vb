@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Reflection
-Imports Splio
 
 
 Public Class Blacklist

@@ -1,7 +1,6 @@
 Imports Syvoza.slTools
 Imports System.IO
 Imports System.Reflection
-Imports Splio
 
 ''' <summary>
 ''' Applies the opt-in columns of the embedded subscriptions file to cards matched on column 0. Rows

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports edtFTPnet
 Imports Syvoza.slFidele
 
 Public Class SplioImport

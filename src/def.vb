@@ -1,4 +1,3 @@
-Imports Splio
 Imports Syvoza.slTools
 
 ''' <summary>

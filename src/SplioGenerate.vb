@@ -93,7 +93,7 @@ Public Class SplioGenerate
     ''' </summary>
     Private Shared Function NDToString(aDate As Nullable(Of DateTime)) As String
         If aDate.HasValue Then
-            Return aDate.Value.ToString("yyyy-MM-dd HH:mm:ss UTC")
+            Return aDate.Value.ToString(DATE_FORMAT)
         Else
             Return ""
         End If
@@ -164,7 +164,7 @@ Public Class SplioGenerate
                             Catch ex As Exception
                                 dt = New DateTime(1900, 1, 1)
                             End Try
-                            dateN = dt.ToString("yyyy-MM-dd HH:mm:ss UTC")
+                            dateN = dt.ToString(DATE_FORMAT)
                         Else
                             dateN = ""
                         End If

@@ -402,7 +402,7 @@ Public Class SplioImport
         End If
         ' Only this exact pattern with the literal " UTC" suffix parses. AssumeUniversal reads the
         ' value as UTC, and the result comes back converted to local time.
-        Return Date.ParseExact(str, "yyyy-MM-dd HH:mm:ss UTC", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal)
+        Return Date.ParseExact(str, DATE_FORMAT, System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal)
     End Function
 
     Private Function CountFileLines(filename As String) As Integer

@@ -23,7 +23,7 @@ Public Class Blacklist
                 While r.EndOfStream = False
                     lineNumber += 1
                     line = r.ReadLine()
-                    ' Entries are trimmed, but the check at 79 is exact and case-sensitive.
+                    ' Entries are trimmed, but the check below is exact and case-sensitive.
                     blacklist.Add(line.Trim())
                 End While
             End Using
